@@ -27,7 +27,7 @@ Public Class cSaleDetail
             End If
         End Get
         Set(ByVal value As Integer?)
-            _discountReason = value
+            _discountReason = If(value, -1)
         End Set
     End Property
 End Class
