@@ -14,6 +14,7 @@ Module DetailServer
             Tables(t) = New List(Of Object())
         Next
         Dim inv = Globalization.CultureInfo.InvariantCulture
+        Globalization.CultureInfo.DefaultThreadCurrentCulture = inv
         For Each line In File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "articles.txt"))
             Dim f = line.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
             If f.Length < 6 OrElse f(0).StartsWith("#") Then Continue For
