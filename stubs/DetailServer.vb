@@ -33,7 +33,7 @@ End Module
 
 Class Session
     Public Client As TcpClient
-    Private o As New MemoryStream
+    Private o As MemoryStream
     Private undo As List(Of Action)
     Private ReadOnly descriptor As Byte() = BitConverter.GetBytes(CLng(GetHashCode()))
     Private Shared ReadOnly Latin As Encoding = Encoding.GetEncoding(1252)
@@ -46,16 +46,17 @@ Class Session
                 While Not last ' a message is packets up to the one marked last
                     Dim h = ReadFull(s, 8)
                     type = h(0) : last = (h(1) And 1) = 1
-                    msg.Write(ReadFull(s, h(2) * 256 + h(3) - 8), 0, h(2) * 256 + h(3) - 8)
+                    Dim body = ReadFull(s, h(2) * 256 + h(3) - 8)
+                    msg.Write(body, 0, body.Length)
                 End While
-                Dim p = msg.ToArray()
+                Dim r As New BinaryReader(New MemoryStream(msg.ToArray()))
                 o = New MemoryStream
                 SyncLock Tables
                     Select Case type
                         Case &H12 : PreLogin()
-                        Case &H10 : Login(p)
-                        Case &HE : Transaction(New BinaryReader(New MemoryStream(p)))
-                        Case 3 : Rpc(New BinaryReader(New MemoryStream(p)))
+                        Case &H10 : Login(msg.ToArray())
+                        Case &HE : r.ReadBytes(r.ReadInt32() - 4) : Transaction(r.ReadUInt16()) ' after ALL_HEADERS
+                        Case 3 : r.ReadBytes(r.ReadInt32() - 4) : Rpc(r)
                     End Select
                 End SyncLock
                 Dim b = o.ToArray() ' one tabular-result packet: the answers stay far below 4096 bytes
@@ -147,9 +148,8 @@ Class Session
         Return Encoding.Unicode.GetString(p, BitConverter.ToUInt16(p, at), BitConverter.ToUInt16(p, at + 2) * 2)
     End Function
 
-    Sub Transaction(r As BinaryReader)
-        r.ReadBytes(r.ReadInt32() - 4) ' ALL_HEADERS
-        Select Case r.ReadUInt16()
+    Sub Transaction(request As UShort)
+        Select Case request
             Case 5
                 undo = New List(Of Action)
                 Token(&HE3, CByte(8), CByte(8), descriptor, CByte(0))
@@ -174,7 +174,6 @@ Class Session
     End Sub
 
     Sub Rpc(r As BinaryReader)
-        r.ReadBytes(r.ReadInt32() - 4) ' ALL_HEADERS
         r.ReadBytes(6) ' 0xFFFF, procedure id 10 (sp_executesql), option flags
         Dim names As New List(Of String), outputs As New List(Of Boolean), types As New List(Of Byte)
         Dim sizes As New List(Of Byte), values As New List(Of Object)
@@ -231,12 +230,7 @@ Class Session
             Put(CByte(&HAC), CShort(i), names(i), CByte(1), 0, 0S, types(i))
             If types(i) = &H26 Then ' INTN: int or bigint, as declared
                 Put(sizes(i), CByte(If(value Is Nothing, 0, sizes(i))))
-                If value Is Nothing Then
-                ElseIf sizes(i) = 4 Then
-                    Put(CInt(value))
-                Else
-                    Put(CLng(value))
-                End If
+                If value IsNot Nothing Then Put(If(sizes(i) = 4, CObj(CInt(value)), CLng(value)))
             ElseIf types(i) = &H68 Then ' BITN
                 Put(CByte(1), CByte(If(value Is Nothing, 0, 1)))
                 If value IsNot Nothing Then Put(CByte(If(value, 1, 0)))
