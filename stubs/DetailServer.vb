@@ -49,12 +49,12 @@ Class Session
                     Dim body = ReadFull(s, h(2) * 256 + h(3) - 8)
                     msg.Write(body, 0, body.Length)
                 End While
-                Dim r As New BinaryReader(New MemoryStream(msg.ToArray()))
+                Dim p = msg.ToArray(), r As New BinaryReader(New MemoryStream(p))
                 o = New MemoryStream
                 SyncLock Tables
                     Select Case type
                         Case &H12 : PreLogin()
-                        Case &H10 : Login(msg.ToArray())
+                        Case &H10 : Login(p)
                         Case &HE : r.ReadBytes(r.ReadInt32() - 4) : Transaction(r.ReadUInt16()) ' after ALL_HEADERS
                         Case 3 : r.ReadBytes(r.ReadInt32() - 4) : Rpc(r)
                     End Select
