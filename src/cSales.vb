@@ -189,11 +189,11 @@ Public Class cSales
         Select Case type
             ' Aucun and Especes both produce the same "Euro" row, type 1. CreditCard and Transfer
             ' both use type 3.
-            Case PaymentType.Aucun : db.AddTicketReglement(idTicket, "Euro", 1, CType(amount, Decimal), 0, Nothing, idregl)
-            Case PaymentType.Especes : db.AddTicketReglement(idTicket, "Euro", 1, CType(amount, Decimal), 0, Nothing, idregl)
-            Case PaymentType.Cheque : db.AddTicketReglement(idTicket, "Chèque", 2, CType(amount, Decimal), 0, Nothing, idregl)
-            Case PaymentType.CreditCard : db.AddTicketReglement(idTicket, cardName, 3, CType(amount, Decimal), 0, Nothing, idregl)
-            Case PaymentType.Transfer : db.AddTicketReglement(idTicket, "Virement", 3, CType(amount, Decimal), 0, Nothing, idregl)
+            Case PaymentType.Aucun : db.AddTicketReglement(idTicket, "Euro", 1, amount, 0, Nothing, idregl)
+            Case PaymentType.Especes : db.AddTicketReglement(idTicket, "Euro", 1, amount, 0, Nothing, idregl)
+            Case PaymentType.Cheque : db.AddTicketReglement(idTicket, "Chèque", 2, amount, 0, Nothing, idregl)
+            Case PaymentType.CreditCard : db.AddTicketReglement(idTicket, cardName, 3, amount, 0, Nothing, idregl)
+            Case PaymentType.Transfer : db.AddTicketReglement(idTicket, "Virement", 3, amount, 0, Nothing, idregl)
             Case Else
                 ' Cas explicitement exclu = Remise cadeau + BN
         End Select
