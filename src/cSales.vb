@@ -125,8 +125,8 @@ Public Class cSales
         Dim optionTicket As Integer = 0
         Dim idTicket As Integer?
         Dim numTicket As Integer?
-        Dim newidticket As Long?
-        Dim p As Decimal?
+        Dim idTicketLigne As Long?
+        Dim pAchat As Decimal?
         Dim tva As Decimal?
 
         Using db As New DataInterfaceDataContext(cxString)
@@ -152,10 +152,10 @@ Public Class cSales
                 For Each d As cSaleDetail In saleInfo.saleDetails
                     ' Outputs are reset for each line so one article's values never carry over to
                     ' the next.
-                    p = Nothing : tva = Nothing
-                    db.MS_DataInterfaceGetArtInfo(idMag, d.idArt, p, tva)
+                    pAchat = Nothing : tva = Nothing
+                    db.MS_DataInterfaceGetArtInfo(idMag, d.idArt, pAchat, tva)
 
-                    db.AddTicketLigne(idTicket, d.idArt, d.totalPrice, d.discount, d.DiscountReason, tva, p, 0, d.quantity, newidticket)
+                    db.AddTicketLigne(idTicket, d.idArt, d.totalPrice, d.discount, d.DiscountReason, tva, pAchat, 0, d.quantity, idTicketLigne)
                     ' Stock is adjusted inside the same transaction, so a later failure also rolls
                     ' back these changes.
                     db.MS_DataInterfaceUpdateStock(d.idArt, idDepot, d.quantity)
